@@ -100,6 +100,7 @@ Public Class EnvioMail
                            ByVal psRutaLog As String)
 
         msRutaLog = psRutaLog
+        moStreamLog = Nothing
         Try
             ' The log is opened in append mode and closed again in Finally; Enviar reopens the
             ' same file for each send.
@@ -111,22 +112,25 @@ Public Class EnvioMail
             moClienteSmtp.EnableSsl = mbUsarSSL
             moClienteSmtp.Credentials = New NetworkCredential(psUsuario, psPassword)
         Catch ex As Exception
+            ' Without a log the error goes to the caller.
+            If moStreamLog Is Nothing Then Throw
             moStreamLog.WriteLine(DateTime.Now.ToString() & vbTab & ex.Message)
             moStreamLog.Flush()
         Finally
-            moStreamLog.Close()
+            If moStreamLog IsNot Nothing Then moStreamLog.Close()
         End Try
     End Sub
     Public Sub Finalizar()
-        moStreamLog.Close()
+        If moStreamLog IsNot Nothing Then moStreamLog.Close()
     End Sub
     Public Function Enviar() As Boolean
 
+        Dim oMessage As New MailMessage
+        moStreamLog = Nothing
         Try
             ' Iniciar must have run first so msRutaLog points to the folder that holds the log and
             ' AdjuntosTemp.
             moStreamLog = New StreamWriter(msRutaLog & "\logEnvioMail.log", True)
-            Dim oMessage As New MailMessage
             oMessage.From = New MailAddress(msDe, msDeNombre)
             ' Para must be non-empty; a comma-separated list adds several recipients.
             oMessage.To.Add(msPara)
@@ -194,6 +198,8 @@ Public Class EnvioMail
 
         Catch exClient As Exception
             ' On any failure the temp folder is left in place and the caller only gets False.
+            oMessage.Dispose()
+            If moStreamLog Is Nothing Then Return False
             moStreamLog.WriteLine(DateTime.Now.ToString() & "ERROR" & vbTab & msPara & vbTab & exClient.Message)
             moStreamLog.Flush()
             moStreamLog.Close()

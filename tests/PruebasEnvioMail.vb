@@ -160,6 +160,16 @@ Public Class PruebasEnvioMail
     End Sub
 
     <Fact>
+    Public Sub Enviar_LogBloqueado_DevuelveFalse()
+        Dim oMail As Object = CrearMail()
+        oMail.Iniciar("127.0.0.1", moServidor.Configuration.Port, "usuario", "clave", msRutaLog)
+        Using oBloqueo As New FileStream(Path.Combine(msRutaLog, "logEnvioMail.log"), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.False(oMail.Enviar())
+        End Using
+        oMail.Finalizar()
+    End Sub
+
+    <Fact>
     Public Sub Enviar_UsarSSLContraServidorSinStartTls_DevuelveFalseYRegistraError()
         Dim oMail As Object = CrearMail()
         oMail.UsarSSL = True
