@@ -157,7 +157,7 @@ Public Class EnvioMail
             '03 - 02 - Carga archivos adjuntos si existen
             If Not String.IsNullOrEmpty(msAdjuntos) Then
 
-                Dim msTempAdjunt As String
+                Dim sTempAdjunto As String
                 Directory.CreateDirectory(msRutaLog & "\AdjuntosTemp")
                 moStreamLog.WriteLine(DateTime.Now.ToString() & vbTab & "Directorio AdjuntosTemp creado")
 
@@ -166,13 +166,13 @@ Public Class EnvioMail
                 ' D:\b\x.pdf.
                 For Each auxAdjunto As String In msAdjuntos.Split("|"c)
 
-                    msTempAdjunt = msRutaLog & "\AdjuntosTemp\" & Path.GetFileName(auxAdjunto)
+                    sTempAdjunto = msRutaLog & "\AdjuntosTemp\" & Path.GetFileName(auxAdjunto)
 
-                    File.Copy(auxAdjunto, msTempAdjunt, True)
+                    File.Copy(auxAdjunto, sTempAdjunto, True)
 
-                    Dim oFileAttachment As New System.Net.Mail.Attachment(msTempAdjunt)
+                    Dim oFileAttachment As New System.Net.Mail.Attachment(sTempAdjunto)
                     oMessage.Attachments.Add(oFileAttachment)
-                    moStreamLog.WriteLine(DateTime.Now.ToString() & vbTab & "Adjuntado:" & msTempAdjunt)
+                    moStreamLog.WriteLine(DateTime.Now.ToString() & vbTab & "Adjuntado:" & sTempAdjunto)
                 Next
             End If
 
