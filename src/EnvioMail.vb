@@ -154,7 +154,7 @@ Public Class EnvioMail
             oMessage.IsBodyHtml = mbIsBodyHTML
             oMessage.Subject = msAsunto
             oMessage.Priority = MailPriority.Normal
-            '03 - 02 - Carga archivos adjuntos si existen
+            ' Carga archivos adjuntos si existen
             If Not String.IsNullOrEmpty(msAdjuntos) Then
 
                 Dim sTempAdjunto As String
